@@ -55,10 +55,12 @@ Module TdsServer
                             Fail(w, 50000, 16, ex.Message)
                         End Try
                     Case &HE
-                        Dim id = BitConverter.GetBytes(1L), k = d(n)
-                        If k = 5 Then tx = cn.BeginTransaction() Else If k = 7 Then tx.Commit() Else tx.Rollback()
-                        If k = 5 Then Token(w, &HE3, {8, 8}, id, {0}) Else Token(w, &HE3, {If(k = 7, 9, 10), 0, 8}, id)
-                        If k <> 5 Then tx = Nothing
+                        Dim id = BitConverter.GetBytes(1L)
+                        Select Case d(n)
+                            Case 5 : tx = cn.BeginTransaction() : Token(w, &HE3, {8, 8}, id, {0})
+                            Case 7 : tx.Commit() : tx = Nothing : Token(w, &HE3, {9, 0, 8}, id)
+                            Case Else : tx.Rollback() : tx = Nothing : Token(w, &HE3, {10, 0, 8}, id)
+                        End Select
                         Done(w, 0, 0, 0)
                 End Select
                 Send(s, o.ToArray())
