@@ -113,11 +113,11 @@ Public Class CDBUtilSql
     Public Function sqlExecute(ByVal query As String, ByVal cnn As SqlConnection) As Integer
 
         Dim nResult As Integer
-        Dim sSql As New SqlCommand(query, cnn)
+        Dim cmd As New SqlCommand(query, cnn)
         ' A timeout of 0 lets the command wait without limit, so a blocked statement never times
         ' out.
-        sSql.CommandTimeout = 0
-        nResult = sSql.ExecuteNonQuery()
+        cmd.CommandTimeout = 0
+        nResult = cmd.ExecuteNonQuery()
         If nResult > 0 Then
             Return nResult
         Else
@@ -129,9 +129,9 @@ Public Class CDBUtilSql
     Public Function sqlExecute(ByVal SqlStatement As String, ByVal objConnection As SqlConnection, ByVal objTransaction As SqlTransaction) As Integer
 
         Dim nResult As Integer
-        Dim sSql As New SqlCommand(SqlStatement, objConnection, objTransaction)
-        sSql.CommandTimeout = 0
-        nResult = sSql.ExecuteNonQuery()
+        Dim cmd As New SqlCommand(SqlStatement, objConnection, objTransaction)
+        cmd.CommandTimeout = 0
+        nResult = cmd.ExecuteNonQuery()
         If nResult > 0 Then
             Return nResult
         Else
@@ -146,8 +146,8 @@ Public Class CDBUtilSql
     Public Function sqlRetrive(ByVal query As String, ByVal cnn As SqlConnection) As SqlDataReader
 
         Dim rdr As SqlDataReader
-        Dim sSql As New SqlCommand(query, cnn)
-        rdr = sSql.ExecuteReader()
+        Dim cmd As New SqlCommand(query, cnn)
+        rdr = cmd.ExecuteReader()
         Return rdr
     End Function
 
