@@ -145,10 +145,8 @@ Public Class CDBUtilSql
     ''' </summary>
     Public Function sqlRetrive(ByVal query As String, ByVal cnn As SqlConnection) As SqlDataReader
 
-        Dim rdr As SqlDataReader
         Dim cmd As New SqlCommand(query, cnn)
-        rdr = cmd.ExecuteReader()
-        Return rdr
+        Return cmd.ExecuteReader()
     End Function
 
     Public Function List(ByVal query As String, ByVal objCnn As SqlConnection) As DataTable
